@@ -67,14 +67,14 @@ Public Class Form1
                         ' Decrementing here cancels the increment at the top of the block, so case
                         ' 7 runs again on every pass until Score reaches 500; then Score and the
                         ' Speed ramp are reset for case 8.
-                        If Score < 500 Then SurfaceCount -= 1 Else : Speed = 0 : Direction = 0 : Score = 0
+                        If Score < 500 Then SurfaceCount -= 1 Else Speed = 0 : Direction = 0 : Score = 0
 
                     Case 8
                         k = 15
                         Score += 1
                         XDF.Draw(50, 10, Speed, "XDMD")
                         ' Case 8 repeats for 300 passes in the same way as case 7.
-                        If Score < 300 Then SurfaceCount -= 1 Else : Score = 0
+                        If Score < 300 Then SurfaceCount -= 1 Else Score = 0
                     Case Else
                         Score = 0
 
