@@ -58,8 +58,9 @@ Public Class Device
 
     Public Sub PlayFlash(ByVal FileName As String)
         ' No Flash player can be had: the file is only opened, so a missing one fails.
-        File.OpenRead(LocalPath(FileName)).Dispose()
-        Console.WriteLine("PlayFlash {0}", Path.GetFileName(LocalPath(FileName)))
+        FileName = LocalPath(FileName)
+        File.OpenRead(FileName).Dispose()
+        Console.WriteLine("PlayFlash {0}", Path.GetFileName(FileName))
     End Sub
 
     Private Shared Function PhaseFrames(ByVal Type1 As AnimationType, ByVal Type2 As AnimationType, ByVal Speed As AnimationSpeed) As Integer

@@ -5,6 +5,8 @@ Public Class DemoRun
     Public ReadOnly Lines As New List(Of String)
     Public ReadOnly Exited As Boolean
     Public ReadOnly ExitCode As Integer
+    ' The lines of the first round, up to the image's third transition.
+    Public ReadOnly FirstRound As List(Of String)
 
     Public Const Image As String = "TransitionSurface 128x32 into 0,0,128,32"
 
@@ -28,16 +30,14 @@ Public Class DemoRun
         Process.Start("xdotool", "keyup Escape").WaitForExit(5000)
         Exited = Demo.WaitForExit(20000)
         If Exited Then Demo.WaitForExit() : ExitCode = Demo.ExitCode Else Demo.Kill()
+        SyncLock Lines
+            Dim Third As Integer = Enumerable.Range(0, Lines.Count).Where(Function(Index) Lines(Index) = Image).Skip(2).DefaultIfEmpty(Lines.Count).First()
+            FirstRound = Lines.Take(Third).ToList()
+        End SyncLock
     End Sub
 
-    ' The lines of the first round, up to the image's third transition.
-    Public Function FirstRound() As List(Of String)
-        Dim Third As Integer = Enumerable.Range(0, Lines.Count).Where(Function(Index) Lines(Index) = Image).Skip(2).DefaultIfEmpty(Lines.Count).First()
-        Return Lines.Take(Third).ToList()
-    End Function
-
     Public Function Drawn(ByVal Text As String) As List(Of String)
-        Return FirstRound().Where(Function(Line) Line.StartsWith("Draw """ & Text)).ToList()
+        Return FirstRound.Where(Function(Line) Line.StartsWith("Draw """ & Text)).ToList()
     End Function
 End Class
 
@@ -57,19 +57,19 @@ Public Class DemoTests
 
     <Fact>
     Public Sub ShowsTheWelcomeText()
-        Assert.Contains("TransitionFont ""Welcome to the XDMD Demo."" at 10,10", Run.FirstRound())
+        Assert.Contains("TransitionFont ""Welcome to the XDMD Demo."" at 10,10", Run.FirstRound)
     End Sub
 
     <Fact>
     Public Sub PlaysTheVideoIntoASurfaceOfItsAspectRatio()
-        Dim Video As List(Of String) = Run.FirstRound().SkipWhile(Function(Line) Not Line.StartsWith("PlayVideo")).Take(4).ToList()
+        Dim Video As List(Of String) = Run.FirstRound.SkipWhile(Function(Line) Not Line.StartsWith("PlayVideo")).Take(4).ToList()
         Assert.Equal({"PlayVideo invaders.mp4 320x240", "TransitionSurface 128x96 into 0,0,128,96", "TransitionSurface 128x96 into 0,0,128,96", "StopVideo"}, Video)
     End Sub
 
     <Fact>
     Public Sub ShowsTextFadeAndZoom()
-        Assert.Contains("TransitionFont ""Text Fade."" at 10,10", Run.FirstRound())
-        Assert.Contains("TransitionFont ""Zoom."" at -18,0", Run.FirstRound())
+        Assert.Contains("TransitionFont ""Text Fade."" at 10,10", Run.FirstRound)
+        Assert.Contains("TransitionFont ""Zoom."" at -18,0", Run.FirstRound)
     End Sub
 
     <Fact>
@@ -90,8 +90,8 @@ Public Class DemoTests
 
     <Fact>
     Public Sub StartsTheSequenceAgain()
-        Assert.Equal(DemoRun.Image, Run.Lines(Run.FirstRound().Count))
-        Assert.Equal("Draw ""XDMD""", Run.FirstRound().Last().Substring(0, 11))
+        Assert.Equal(DemoRun.Image, Run.Lines(Run.FirstRound.Count))
+        Assert.Equal("Draw ""XDMD""", Run.FirstRound.Last().Substring(0, 11))
     End Sub
 
     <Fact>
