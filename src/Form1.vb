@@ -67,7 +67,7 @@ Public Class Form1
                         ' Decrementing here cancels the increment at the top of the block, so case
                         ' 7 runs again on every pass until Score reaches 500; then Score and the
                         ' Speed ramp are reset for case 8.
-                        If Score < 500 Then SurfaceCount -= 1 Else Speed = 0 : Direction = 0 : Score = 0
+                        If Score < 500 Then SurfaceCount -= 1 Else Speed = 0 : Direction = False : Score = 0
 
                     Case 8
                         k = 15
