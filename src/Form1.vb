@@ -25,10 +25,10 @@ Public Class Form1
             ' whatever case is active.
             If Direction = False Then
                 Speed += 1
-                If CInt(Speed) > 15 Then Direction = True : Speed = 15
+                If Speed > 15 Then Direction = True : Speed = 15
             Else
                 Speed -= 1
-                If CInt(Speed) < 1 Then Speed = 0 : Direction = False
+                If Speed < 1 Then Speed = 0 : Direction = False
             End If
             If AniSurface Is Nothing = False Then XD.DrawVideoFrame(AniSurface, New Rectangle(0, 0, AniSurface.Width, AniSurface.Height))
             If XD.SurfaceFontTransitionState = XDMD.Device.PlayState.Done Then
