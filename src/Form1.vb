@@ -14,10 +14,7 @@ Public Class Form1
         Dim XDF As New XDMD.Font(Application.StartupPath & "\Fonts\f7by13.gif", XD)
 
         Dim Direction As Boolean
-        Static Counter As Integer
         Static Speed As Double
-        Dim k As Integer
-        Dim WhileThingsHappen As Integer = 128
         Dim Score As Integer = 0
         Dim AniSurface As XDMD.Surface = Nothing
         While GetAsyncKeyState(Keys.Escape) = 0
@@ -70,7 +67,6 @@ Public Class Form1
                         If Score < 500 Then SurfaceCount -= 1 Else Speed = 0 : Direction = False : Score = 0
 
                     Case 8
-                        k = 15
                         Score += 1
                         XDF.Draw(50, 10, Speed, "XDMD")
                         ' Case 8 repeats for 300 passes in the same way as case 7.
